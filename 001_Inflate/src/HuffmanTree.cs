@@ -23,7 +23,6 @@ namespace Inflate
             {
                 this.counts[length]++;
             }
-            this.counts[0] = 0;
             int[] offsets = new int[MaxBits + 1];
             for (int length = 1; length < MaxBits; length++)
             {
