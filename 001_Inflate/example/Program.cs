@@ -15,7 +15,7 @@ namespace Inflate
             byte[] data = File.ReadAllBytes(args[0]);
             BitReader input = new BitReader();
             int next = 0;
-            while (input.PeekBits(3) < 0 && next < data.Length)
+            if (data.Length > 0)
             {
                 input.AddInput(data, next++, 1);
             }
