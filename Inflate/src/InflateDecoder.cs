@@ -110,7 +110,7 @@ namespace Inflate
                         // follow.
                         this.codeLenCount += 4;
                         input.DropBits(4);
-                        this.codeLens = new byte[19];
+                        this.codeLens = new byte[CodeLenOrder.Length];
                         this.pointer = 0;
                         this.mode = ReadCodeLens;
                         break;
