@@ -210,16 +210,16 @@ namespace Inflate
         /// </summary>
         public HuffmanTree BuildLitLenTree()
         {
-            byte[] array = new byte[this.litLenCount];
-            Array.Copy(this.lens, 0, array, 0, this.litLenCount);
-            return new HuffmanTree(array);
+            byte[] litLenLens = new byte[this.litLenCount];
+            Array.Copy(this.lens, 0, litLenLens, 0, this.litLenCount);
+            return new HuffmanTree(litLenLens);
         }
 
         public HuffmanTree BuildDistTree()
         {
-            byte[] array = new byte[this.distCount];
-            Array.Copy(this.lens, this.litLenCount, array, 0, this.distCount);
-            return new HuffmanTree(array);
+            byte[] distLens = new byte[this.distCount];
+            Array.Copy(this.lens, this.litLenCount, distLens, 0, this.distCount);
+            return new HuffmanTree(distLens);
         }
     }
 }
