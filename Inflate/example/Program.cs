@@ -45,7 +45,6 @@ namespace Inflate
                     input.AddInput(data, next++, 1);
                 }
                 HuffmanTree litLenTree = decoder.BuildLitLenTree();
-                decoder.BuildDistTree();
                 while (true)
                 {
                     int symbol = litLenTree.GetSymbol(input);
